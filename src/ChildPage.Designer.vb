@@ -1,0 +1,14 @@
+Partial Public Class ChildPage
+
+    Private components As System.ComponentModel.Container = Nothing
+
+    Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+End Class
