@@ -414,7 +414,7 @@ Partial Public Class MainForm
 
                 If File.Exists(RegKey.GetValue(ourKey, "").ToString()) Then
 
-                    Call OpenDatabaseFile(RegKey.GetValue(ourKey, "").ToString(), False)
+                    Call LoadTree(RegKey.GetValue(ourKey, "").ToString(), False)
                 Else
                     ' delete from registry
                     RegKey.DeleteValue(ourKey, False)

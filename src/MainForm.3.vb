@@ -380,7 +380,7 @@ Partial Public Class MainForm
                 End Try
             End If
         Next
-        Return SaveFrameset(doc, builder)
+        Return BuildDocument(doc, builder)
     End Function
 
 #End Region

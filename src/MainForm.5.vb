@@ -40,7 +40,7 @@ Partial Public Class MainForm
                 End If
             End If
         Next
-        Return CssParser(IE_Doc, strResult)
+        Return BuildDocument(IE_Doc, strResult)
     End Function
 
     Public Function DecodeUrl(ByVal url As String) As String
@@ -212,7 +212,7 @@ Partial Public Class MainForm
                                         ' lists for SaveAsMhtml to embed.
                                         If imgCols.IndexOf(strImgUrl) = -1 Then
                                             imgCols.Add(strImgUrl)
-                                            Dim strLocal As String = DownImg(strImgUrl, textBody, UrlTextBox.Text, "", False, "")
+                                            Dim strLocal As String = FormatUrl(strImgUrl, textBody, UrlTextBox.Text, "", False, "")
                                             If strLocal <> "" Then
                                                 textBody.Replace(strImgUrl, strLocal)
                                                 If _pendingItems.IndexOf(strLocal) = -1 Then
@@ -229,7 +229,7 @@ Partial Public Class MainForm
                             ' The tag name is compared case-sensitively, so only an exact
                             ' "IMG" counts.
                             If IE_Element.tagName.Equals("IMG") Then
-                                Dim strImgSrc As String = DownImg(CType(IE_Element, IHTMLImgElement).src, textBody, UrlTextBox.Text, "", False, "")
+                                Dim strImgSrc As String = FormatUrl(CType(IE_Element, IHTMLImgElement).src, textBody, UrlTextBox.Text, "", False, "")
                                 If strImgSrc <> "" Then
                                     _pendingItems.Add(strImgSrc)
                                 End If

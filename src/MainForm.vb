@@ -21,6 +21,18 @@ Partial Public Class MainForm
     Friend WithEvents ItemRadio As System.Windows.Forms.RadioButton
     Friend WithEvents StatusPanel As System.Windows.Forms.StatusBarPanel
     Friend WithEvents UnicodeCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents ToolImages As System.Windows.Forms.ImageList
+    Friend WithEvents NodeText As System.Windows.Forms.TextBox
+    Friend WithEvents UrlTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents FirstLabel As System.Windows.Forms.Label
+    Friend WithEvents LeftPanel As System.Windows.Forms.Panel
+    Friend WithEvents RightPanel As System.Windows.Forms.Panel
+    Friend WithEvents ModeGroupBox As System.Windows.Forms.GroupBox
+    Friend Shadows WithEvents CancelButton As PinkieControls.ButtonXP
+    Friend WithEvents NewRadio As System.Windows.Forms.RadioButton
+    Friend WithEvents WebStatusBar As System.Windows.Forms.StatusBar
+    Friend WithEvents OpenDialog As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents SaveDialog As System.Windows.Forms.SaveFileDialog
     Private _components As System.ComponentModel.IContainer
 
     <System.Diagnostics.DebuggerStepThrough()> _
