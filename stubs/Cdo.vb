@@ -34,7 +34,7 @@ Namespace CDO
         End Property
 
         Public Sub Update()
-            If _location.Value IsNot Nothing Then _part.ContentLocation = New Uri(CStr(_location.Value), UriKind.RelativeOrAbsolute)
+            If _location.Value IsNot Nothing Then _part.Headers(HeaderId.ContentLocation) = CStr(_location.Value)
         End Sub
     End Class
 
@@ -78,8 +78,8 @@ Namespace CDO
         Public Sub AddRelatedBodyPart(ByVal url As String, ByVal reference As String, ByVal referenceType As CdoReferenceType, ByVal userName As String, ByVal password As String) Implements Message.AddRelatedBodyPart
             Dim part As New MimePart(MimeTypes.GetMimeType(url)) With {
                 .Content = New MimeContent(New System.IO.MemoryStream(Download(url))),
-                .ContentTransferEncoding = ContentEncoding.Base64,
-                .ContentLocation = New Uri(reference, UriKind.RelativeOrAbsolute)}
+                .ContentTransferEncoding = ContentEncoding.Base64}
+            part.Headers(HeaderId.ContentLocation) = reference
             _related.Add(part)
         End Sub
 
