@@ -47,13 +47,13 @@ Public Module Support
         SaveSetting("fishCodeLib", "WEB", "AccessRun", "False")
     End Sub
 
-    ''' <summary>Runs step on the first shown form that fits, from the UI thread's timer.</summary>
+    ''' <summary>Runs step on the form on top once it fits, from the UI thread's timer.</summary>
     Public Sub WhenShown(ByVal fits As Func(Of Form, Boolean), ByVal [step] As Action(Of Form))
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
-                Dim form As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso fits(f))
-                If form Is Nothing Then Return
+                Dim form As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible)
+                If form Is Nothing OrElse Not fits(form) Then Return
                 timer.Stop()
                 timer.Dispose()
                 [step](form)
@@ -62,18 +62,29 @@ Public Module Support
     End Sub
 
     ''' <summary>Runs start, which shows a modal T; step runs once it is up, and the dialog is
-    ''' closed after it unless step closed it. A failure in step is thrown here.</summary>
-    Public Sub WithDialog(Of T As Form)(ByVal start As Action, ByVal [step] As Action(Of T))
+    ''' closed after it unless step closed it. A failure in step is thrown here. With nested, a
+    ''' dialog that T shows while it loads is answered first.</summary>
+    Public Sub WithDialog(Of T As Form)(ByVal start As Action, ByVal [step] As Action(Of T), Optional ByVal nested As Action(Of Form) = Nothing)
         Dim failure As Exception = Nothing
-        WhenShown(Function(f) TypeOf f Is T,
-            Sub(f)
-                Try
-                    [step](CType(f, T))
-                Catch ex As Exception
-                    failure = ex
-                End Try
-                If Not f.IsDisposed AndAlso f.Visible Then f.Close()
-            End Sub)
+        Dim whenUp As Action =
+            Sub() WhenShown(Function(f) TypeOf f Is T,
+                Sub(f)
+                    Try
+                        [step](CType(f, T))
+                    Catch ex As Exception
+                        failure = ex
+                    End Try
+                    If Not f.IsDisposed AndAlso f.Visible Then f.Close()
+                End Sub)
+        If nested Is Nothing Then
+            whenUp()
+        Else
+            WhenShown(Function(f) Not TypeOf f Is T,
+                Sub(f)
+                    nested(f)
+                    whenUp()
+                End Sub)
+        End If
         start()
         If failure IsNot Nothing Then Throw New Exception("In the dialog", failure)
     End Sub
