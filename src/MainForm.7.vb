@@ -42,10 +42,11 @@ Partial Public Class MainForm
             Me.Cursor = Cursors.WaitCursor
             _toolBar.Enabled = False
             SaveButton.Enabled = False
-            ' In new-item mode the node is added and its label committed before any insert,
-            ' because every insert below takes its CodeID from _currentNode.Tag.
+            ' In new-item mode the node is added (in label edit, as Add node does) and its label
+            ' committed before any insert, because every insert below takes its CodeID from
+            ' _currentNode.Tag.
             If NewRadio.Checked = True Then
-                AddNewNode()
+                OnAddNodeClick(Me, Nothing)
                 Me.OnNodeLabelEdited(CodeItemsTree, New System.Windows.Forms.NodeLabelEditEventArgs(_editingNode, NodeText.Text))
             End If
             sUrl = UrlTextBox.Text.Trim

@@ -49,7 +49,7 @@ Public Class WebBrowserHost
         RaiseEvent ProgressChange(sender, e)
     End Sub
 
-    Private Sub BrowserNavigated(ByVal sender As Object, ByVal e As BrowserNavigateEventArgs)
+    Private Sub BrowserNavigated(ByVal sender As Object, ByVal e As BrowserNavigateEventArgs) Handles WebBrowser.NavigateComplete
         RaiseEvent Navigated(sender, e)
     End Sub
     ' § 事件定義

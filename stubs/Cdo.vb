@@ -84,9 +84,8 @@ Namespace CDO
         End Sub
 
         Public Sub CreateMHTMLBody(ByVal url As String, ByVal flags As CdoMHTMLFlags, ByVal userName As String, ByVal password As String) Implements Message.CreateMHTMLBody
-            Dim html As String = System.Text.Encoding.UTF8.GetString(Download(url))
+            Dim html As String = New System.IO.StreamReader(New System.IO.MemoryStream(Download(url))).ReadToEnd()
             Dim root As New TextPart("html") With {.Text = html, .ContentTransferEncoding = ContentEncoding.QuotedPrintable}
-            _related.Insert(0, root)
             _related.Root = root
             _bodyPart = New BodyPart(root)
             Dim page As New HtmlAgilityPack.HtmlDocument

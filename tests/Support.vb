@@ -1,6 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Linq
 Imports Mono.Data.Sqlite
+Imports CodeLibWeb
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -63,11 +64,12 @@ Public Module Support
 
     ''' <summary>Runs start, which shows a modal T; step runs once it is up, and the dialog is
     ''' closed after it unless step closed it. A failure in step is thrown here. With nested, a
-    ''' dialog that T shows while it loads is answered first.</summary>
+    ''' dialog that T shows while it loads is answered first. MainForm has loaded once it shows
+    ''' the page's title (its load lets timers run before that).</summary>
     Public Sub WithDialog(Of T As Form)(ByVal start As Action, ByVal [step] As Action(Of T), Optional ByVal nested As Action(Of Form) = Nothing)
         Dim failure As Exception = Nothing
         Dim whenUp As Action =
-            Sub() WhenShown(Function(f) TypeOf f Is T,
+            Sub() WhenShown(Function(f) TypeOf f Is T AndAlso (Not TypeOf f Is MainForm OrElse CType(f, MainForm).NodeText.Text <> ""),
                 Sub(f)
                     Try
                         [step](CType(f, T))
