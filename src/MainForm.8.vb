@@ -36,6 +36,7 @@ Partial Public Class MainForm
 
         _toolBar = New ToolBarEx
         _toolBar.Dock = DockStyle.Top
+        _toolBar.LayoutStyle = ToolStripLayoutStyle.Flow
         Dim handlers As System.EventHandler() = {AddressOf BrowseDatabases, AddressOf OnNewClick, AddressOf OnOpenClick, AddressOf OnExpandAllClick, AddressOf CollapseAllNodes, AddressOf OnAddNodeClick, AddressOf LaunchCodeLib, AddressOf StartNodeEdit, AddressOf OnDeleteNodeClick, AddressOf OnSetPasswordClick, AddressOf OnExitClicked}
         Dim names As String() = {"Open", "Close", "Reload", "Expand", "Collapse", "Add", "CodeLib", "Rename", "Delete", "Password", "Exit"}
         Dim tips As String() = {"Open libraries", "Close the current library", "Reload the current library", "Expand all nodes", "Collapse all nodes", "Add a node under the selected one", "Start CodeLib", "Rename the selected node", "Delete the selected node", "Set the current library's password", "Exit"}

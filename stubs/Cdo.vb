@@ -54,8 +54,9 @@ Namespace CDO
         Function GetStream() As Object
     End Interface
 
-    ''' <summary>A multipart/related message: the page as its HTML root, then the parts added.
-    ''' The page's own images and sheets are never fetched, as with both suppress flags.</summary>
+    ''' <summary>A multipart/related message: the page as its HTML root, then the parts added and
+    ''' the page's frames. Its own images and sheets are never fetched, as with both suppress
+    ''' flags.</summary>
     Public Class MessageClass
         Implements Message
 
@@ -92,6 +93,15 @@ Namespace CDO
             page.LoadHtml(html)
             Dim body As HtmlAgilityPack.HtmlNode = If(page.DocumentNode.SelectSingleNode("//body"), page.DocumentNode)
             _textBody = HtmlAgilityPack.HtmlEntity.DeEntitize(body.InnerText)
+            Dim frames As HtmlAgilityPack.HtmlNodeCollection = page.DocumentNode.SelectNodes("//frame[@src]|//iframe[@src]")
+            If frames Is Nothing Then Return
+            For Each frame As HtmlAgilityPack.HtmlNode In frames
+                Dim src As String = frame.GetAttributeValue("src", "")
+                Try
+                    AddRelatedBodyPart(New Uri(New Uri(url), src).AbsoluteUri, src, CdoReferenceType.cdoRefTypeLocation, userName, password)
+                Catch ex As Exception
+                End Try
+            Next
         End Sub
 
         Public Function GetStream() As Object Implements Message.GetStream
