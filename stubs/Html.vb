@@ -251,7 +251,8 @@ Namespace CodeLib.Html
 
         ''' <summary>Fetches an http, https or file address, or a local path.</summary>
         Public Shared Function Load(ByVal address As String) As HtmlPage
-            Dim uri As New Uri(address)
+            Dim uri As Uri = Nothing
+            If Not Uri.TryCreate(address, UriKind.Absolute, uri) Then uri = New Uri(IO.Path.GetFullPath(address))
             Dim encoding As Encoding = Nothing
             Dim text As String = ReadText(uri.AbsoluteUri, encoding)
             If text.IndexOf(ChrW(0)) >= 0 Then text = "<html><head></head><body></body></html>"
@@ -446,12 +447,12 @@ Namespace CodeLib.Html
             End If
             RaiseEvent StatusChange(Me, New BrowserStatusChangeEventArgs("Opening " & location))
             RaiseEvent ProgressChange(Me, New BrowserProgressChangeEventArgs(0, 100))
-            Show(HtmlPage.Load(location))
+            Display(HtmlPage.Load(location))
         End Sub
 
         Public WriteOnly Property Html As String
             Set(ByVal value As String)
-                Show(New HtmlPage(value, "about:blank"))
+                Display(New HtmlPage(value, "about:blank"))
             End Set
         End Property
 
@@ -461,7 +462,7 @@ Namespace CodeLib.Html
             End Set
         End Property
 
-        Private Sub Show(ByVal page As HtmlPage)
+        Private Sub Display(ByVal page As HtmlPage)
             Document = page
             Text = If(page.body Is Nothing, "", page.body.outerText.Trim())
             RaiseEvent TitleChange(Me, New BrowserTitleChangeEventArgs(page.title))

@@ -92,6 +92,20 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub DeletingTheLastChildMarksItsParentALeaf()
+        Dim library As String = LibraryWithItems()
+        Remember(library)
+        WithLibraryDialog(
+            Sub(form)
+                form.CodeItemsTree.SelectedNode = Find(form, "B")
+                AnswerMessage("Confirm Node Delete", DialogResult.Yes)
+                ToolBar(form).Items(8).PerformClick()
+                Assert.Equal(5, Find(form, "A").ImageIndex)
+            End Sub)
+        Assert.Equal({1L, 1L}, Query(library, "SELECT ID, bChild FROM CodeItems WHERE ID = 1").Single())
+    End Sub
+
+    <Fact>
     Public Sub DeletingALibraryRemovesItsFileAndItsSettingsEntry()
         Dim library As String = LibraryWithItems()
         IO.File.WriteAllText(AppSettings.ConfigPath, "<CodeLib><DB name=""" & library & """ /><DB name=""other.mdb"" /></CodeLib>")
