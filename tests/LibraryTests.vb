@@ -30,6 +30,13 @@ Public Class LibraryTests
         GetType(TreeView).GetMethod("OnAfterLabelEdit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.CodeItemsTree, {New NodeLabelEditEventArgs(node, label)})
     End Sub
 
+    ''' <summary>Deletes a node with the toolbar's Delete, answering Yes.</summary>
+    Private Shared Sub Delete(ByVal form As MainForm, ByVal node As TreeNode)
+        form.CodeItemsTree.SelectedNode = node
+        AnswerMessage("Confirm Node Delete", DialogResult.Yes)
+        ToolBar(form).Items(8).PerformClick()
+    End Sub
+
     <Fact>
     Public Sub ARememberedLibraryOpensWithItsItemsNested()
         Remember(LibraryWithItems())
@@ -83,9 +90,7 @@ Public Class LibraryTests
         Remember(library)
         WithLibraryDialog(
             Sub(form)
-                form.CodeItemsTree.SelectedNode = Find(form, "A")
-                AnswerMessage("Confirm Node Delete", DialogResult.Yes)
-                ToolBar(form).Items(8).PerformClick()
+                Delete(form, Find(form, "A"))
                 Assert.Equal({"C"}, LibraryNode(form).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
             End Sub)
         Assert.Equal({3L}, Query(library, "SELECT ID FROM CodeItems").Select(Function(r) r(0)).ToArray())
@@ -97,9 +102,7 @@ Public Class LibraryTests
         Remember(library)
         WithLibraryDialog(
             Sub(form)
-                form.CodeItemsTree.SelectedNode = Find(form, "B")
-                AnswerMessage("Confirm Node Delete", DialogResult.Yes)
-                ToolBar(form).Items(8).PerformClick()
+                Delete(form, Find(form, "B"))
                 Assert.Equal(5, Find(form, "A").ImageIndex)
             End Sub)
         Assert.Equal({1L, 1L}, Query(library, "SELECT ID, bChild FROM CodeItems WHERE ID = 1").Single())
@@ -112,9 +115,7 @@ Public Class LibraryTests
         Remember(library)
         WithLibraryDialog(
             Sub(form)
-                form.CodeItemsTree.SelectedNode = LibraryNode(form)
-                AnswerMessage("Confirm Node Delete", DialogResult.Yes)
-                ToolBar(form).Items(8).PerformClick()
+                Delete(form, LibraryNode(form))
             End Sub)
         Assert.False(IO.File.Exists(library))
         Dim settings As New Xml.XmlDocument
