@@ -78,14 +78,14 @@ Namespace CDO
 
         Public Sub AddRelatedBodyPart(ByVal url As String, ByVal reference As String, ByVal referenceType As CdoReferenceType, ByVal userName As String, ByVal password As String) Implements Message.AddRelatedBodyPart
             Dim part As New MimePart(MimeTypes.GetMimeType(url)) With {
-                .Content = New MimeContent(New System.IO.MemoryStream(Download(url))),
+                .Content = New MimeContent(New System.IO.MemoryStream(CodeLib.Win32.WindowsAPI.Fetch(url))),
                 .ContentTransferEncoding = ContentEncoding.Base64}
             part.Headers(HeaderId.ContentLocation) = reference
             _related.Add(part)
         End Sub
 
         Public Sub CreateMHTMLBody(ByVal url As String, ByVal flags As CdoMHTMLFlags, ByVal userName As String, ByVal password As String) Implements Message.CreateMHTMLBody
-            Dim html As String = New System.IO.StreamReader(New System.IO.MemoryStream(Download(url))).ReadToEnd()
+            Dim html As String = New System.IO.StreamReader(New System.IO.MemoryStream(CodeLib.Win32.WindowsAPI.Fetch(url))).ReadToEnd()
             Dim root As New TextPart("html") With {.Text = html, .ContentTransferEncoding = ContentEncoding.QuotedPrintable}
             _related.Root = root
             _bodyPart = New BodyPart(root)
@@ -110,12 +110,6 @@ Namespace CDO
             Dim data As New System.IO.MemoryStream
             message.WriteTo(data)
             Return New ADODB.Stream(data.ToArray())
-        End Function
-
-        Private Shared Function Download(ByVal url As String) As Byte()
-            Using client As New Net.WebClient
-                Return client.DownloadData(New Uri(url))
-            End Using
         End Function
     End Class
 

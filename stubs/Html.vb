@@ -245,8 +245,7 @@ Namespace CodeLib.Html
         Public Sub New(ByVal html As String, ByVal url As String, Optional ByVal charset As String = "utf-8")
             _doc.LoadHtml(html)
             _url = url
-            Dim meta As HtmlNode = _doc.DocumentNode.SelectSingleNode("//meta[@charset]")
-            _charset = If(meta Is Nothing, charset, meta.GetAttributeValue("charset", charset))
+            _charset = charset
         End Sub
 
         ''' <summary>Fetches an http, https or file address, or a local path.</summary>
@@ -264,9 +263,7 @@ Namespace CodeLib.Html
         Friend Shared Function ReadText(ByVal address As String, ByRef encoding As Encoding) As String
             Dim data() As Byte
             Try
-                Using client As New Net.WebClient
-                    data = client.DownloadData(New Uri(address))
-                End Using
+                data = Win32.WindowsAPI.Fetch(address)
             Catch ex As Exception
                 encoding = Encoding.UTF8
                 Return ""

@@ -13,9 +13,7 @@ Namespace CodeLib.Win32
         ''' success, else INET_E_DOWNLOAD_FAILURE, leaving no file behind.</summary>
         Public Shared Function URLDownloadToFile(ByVal pCaller As Integer, ByVal szURL As String, ByVal szFileName As String, ByVal dwReserved As Integer, ByVal lpfnCB As Integer) As Integer
             Try
-                Using client As New Net.WebClient
-                    client.DownloadFile(New Uri(szURL), szFileName)
-                End Using
+                IO.File.WriteAllBytes(szFileName, Fetch(szURL))
                 Return 0
             Catch ex As Exception
                 Try
@@ -24,6 +22,13 @@ Namespace CodeLib.Win32
                 End Try
                 Return &H800C0008
             End Try
+        End Function
+
+        ''' <summary>The bytes at an http, https or file URL, for every stand-in that downloads.</summary>
+        Friend Shared Function Fetch(ByVal url As String) As Byte()
+            Using client As New Net.WebClient
+                Return client.DownloadData(New Uri(url))
+            End Using
         End Function
 
         ''' <summary>There are no short names here: the buffer gets the path itself.</summary>
