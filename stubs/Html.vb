@@ -285,9 +285,10 @@ Namespace CodeLib.Html
             Return New Uri(New Uri(_url), address).AbsoluteUri
         End Function
 
+        ''' <summary>The BODY element, or on a page made of frames its FRAMESET, as the browser gives.</summary>
         Public ReadOnly Property body As IHTMLElement Implements IHTMLDocument2.body
             Get
-                Dim node As HtmlNode = _doc.DocumentNode.SelectSingleNode("//body")
+                Dim node As HtmlNode = If(_doc.DocumentNode.SelectSingleNode("//body"), _doc.DocumentNode.SelectSingleNode("//frameset"))
                 Return If(node Is Nothing, Nothing, New HtmlElement(Me, node))
             End Get
         End Property

@@ -66,6 +66,27 @@ Public Class CaptureTests
     End Sub
 
     <Fact>
+    Public Sub ASavedFramesetHoldsBothFramesTextAndPages()
+        Dim folder As String = NewFolder()
+        System.IO.File.WriteAllBytes(Path.Combine(folder, "pic.png"), Picture)
+        System.IO.File.WriteAllText(Path.Combine(folder, "left.html"), "<html><head><title>L</title></head><body>Left side<img src=""pic.png""></body></html>")
+        System.IO.File.WriteAllText(Path.Combine(folder, "right.html"), "<html><head><title>R</title></head><body>Right side</body></html>")
+        System.IO.File.WriteAllText(Path.Combine(folder, "page.html"), "<html><head><title>Framed</title></head>" &
+            "<frameset cols=""50%,50%""><frame src=""left.html""><frame src=""right.html""></frameset></html>")
+        Dim library As String = SaveWith(Sub() Call New Connect().OnSave(HtmlPage.Load(Path.Combine(folder, "page.html"))))
+        Dim body As String = CStr(Query(library, "SELECT TextBody FROM CodeWeb").Single()(0))
+        Assert.Contains("Left side", body)
+        Assert.Contains("Right side", body)
+        Dim parts As Dictionary(Of String, Byte()) = Nothing
+        Dim html As String = StoredPage(library, parts)
+        Dim frames As String() = Sources(html, "<frame src=""([^""]+)""")
+        Assert.Equal(2, frames.Length)
+        Assert.Contains("Left side", System.Text.Encoding.UTF8.GetString(parts(frames(0))))
+        Assert.Contains("Right side", System.Text.Encoding.UTF8.GetString(parts(frames(1))))
+        Assert.Contains(Picture, parts.Values)
+    End Sub
+
+    <Fact>
     Public Sub ASavedSelectionKeepsItsImageAndLosesItsScript()
         Dim page As HtmlPage = HtmlPage.Load(NewSite())
         page.SelectElement(page.GetElementById("pick"))
