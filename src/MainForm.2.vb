@@ -67,8 +67,9 @@ Partial Public Class MainForm
     Private Sub OnDeleteNodeClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
         Dim del_results As System.Windows.Forms.DialogResult
         '
+        ' The root (no Tag) is neither a library nor an item, so there is nothing to delete.
         With CodeItemsTree
-            If .SelectedNode Is Nothing Then Return
+            If .SelectedNode Is Nothing OrElse .SelectedNode.Tag Is Nothing Then Return
         End With
 
         ' The answer is read before BeginUpdate, and No is the default button.
@@ -120,8 +121,9 @@ Partial Public Class MainForm
 
                 With AppSettings.CurrentNode
                     ' Every DB entry whose name equals the full path is selected, so duplicates go
-                    ' too.
-                    AppSettings.NodeList = .SelectNodes("/CodeLib/DB[@name='" & temp_mht_file_name & "']")
+                    ' too. The path goes in as concat() of its pieces between apostrophes, so an
+                    ' apostrophe in it stays part of the name.
+                    AppSettings.NodeList = .SelectNodes("/CodeLib/DB[@name=concat('" & temp_mht_file_name.Replace("'", "', ""'"", '") & "', '')]")
                 End With
 
                 Dim x As Integer
@@ -291,7 +293,7 @@ Partial Public Class MainForm
 
 
     Private Sub ApplyTreeWindowStyle(ByVal targetTree As TreeView)
-        Const GWL_EXSTYLE As Integer = -16
+        Const GWL_EXSTYLE As Integer = -20
         Const WS_EX_TOOLWINDOW As Long = 128
 
         Dim hMe As IntPtr

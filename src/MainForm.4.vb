@@ -212,20 +212,24 @@ Partial Public Class MainForm
 						sw.Flush()
 						sw.Close()
 					End If
-					sb.Replace(strImgPath, strfwd)
+					' An import FormatUrl can't give a copy for (such as a data: one) stays as written.
+					If strfwd <> "" Then
+						sb.Replace(strImgPath, strfwd)
+					End If
 				End If
 			End If
 		Next
 
 		' The matches are taken again because the first pass changed sb. Imports with an empty
-		' group 1 get their target wrapped in url().
+		' group 1 get their target wrapped in url(); the whole import is replaced, so a repeated
+		' import is wrapped once.
 		mc = _importPattern.Matches(sb.ToString())
 		For Each match As Match In mc
 			If match.Success Then
 				Dim strUrl As String = match.Groups(2).ToString().Trim()
 				If strUrl <> "" Then
 					If match.Groups(1).ToString().Trim() = "" Then
-						sb.Replace(strUrl, "url(" & strUrl & ")")
+						sb.Replace(match.Value, match.Value.Replace(strUrl, "url(" & strUrl & ")"))
 					End If
 				End If
 			End If

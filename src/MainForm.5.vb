@@ -47,11 +47,11 @@ Partial Public Class MainForm
         ' UrlDecode turns "+" into a space, so literal plus signs are swapped for a
         ' placeholder character first and restored after decoding. Example: "a+b%20c" gives
         ' "a+b c". A placeholder character already in the input also comes out as "+".
-        If url.IndexOf("+") > 0 Then
+        If url.IndexOf("+") >= 0 Then
             url = url.Replace("+", "昌")
         End If
         url = HttpUtility.UrlDecode(url)
-        If url.IndexOf("昌") > 0 Then
+        If url.IndexOf("昌") >= 0 Then
             url = url.Replace("昌", "+")
         End If
         Return url
@@ -130,9 +130,10 @@ Partial Public Class MainForm
             strResult = objEmail.TextBody.Trim
             objEmail = Nothing
         Catch ex As Exception
+            ' The caller reports the failure and stores nothing; the previous file may already
+            ' be deleted.
+            Throw
         End Try
-        ' If any step above throws, this is Nothing, and the previous file may already be
-        ' deleted.
         Return strResult
     End Function
 
@@ -148,10 +149,11 @@ Partial Public Class MainForm
         System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
         AppSettings.DbCommand = New OleDb.OleDbCommand(strSql, aData)
         Dim objResult As Object
+        Dim aFS As FileStream = Nothing
         Try
-            Dim aFS As New FileStream(aFileName, FileMode.Open, FileAccess.Read)
+            aFS = New FileStream(aFileName, FileMode.Open, FileAccess.Read)
             ' A file longer than Integer.MaxValue bytes makes CInt throw, and the catch then
-            ' returns -1.
+            ' closes the file and returns -1.
             Dim size As Integer = CInt(aFS.Length)
             Dim buffer(size - 1) As Byte
             aFS.Read(buffer, 0, buffer.Length)
@@ -173,6 +175,7 @@ Partial Public Class MainForm
                 objResult = -1
             End If
         Catch ex As Exception
+            If Not aFS Is Nothing Then aFS.Close()
             objResult = -1
             MessageBox.Show(ex.Message.ToString, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try

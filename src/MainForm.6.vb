@@ -119,15 +119,16 @@ Partial Public Class MainForm
         _filePath = sAppPath & ".swf"
 
         'make temp file remote file
-        WindowsAPI.URLDownloadToFile(0, sURL, _filePath, 0, 0)
+        Dim hResult As Integer = WindowsAPI.URLDownloadToFile(0, sURL, _filePath, 0, 0)
         fnComplete = New FileInfo(_filePath)
 
-        ' The download result is not checked, so a record is inserted only when the cached file
-        ' exists.
-        If fnComplete.Exists Then
-            ' Keeps the URL only up to and including ".swf", which drops any query string; the
-            ' title is the file name after the last "/".
-            sURL = sURL.Substring(0, sURL.IndexOf(".swf") + 4)
+        ' A record is inserted only when the download succeeded, so an older cached file is not
+        ' stored in its place.
+        If hResult = 0 AndAlso fnComplete.Exists Then
+            ' Keeps the URL only up to and including ".swf" (in either case), which drops any
+            ' query string; a URL without it is kept whole. The title is the file name after the
+            ' last "/".
+            If sURL.ToLower.IndexOf(".swf") >= 0 Then sURL = sURL.Substring(0, sURL.ToLower.IndexOf(".swf") + 4)
             ' Quotes are doubled for the SQL literals, and the file body and text go in as
             ' parameters.
             _sqlText = "INSERT INTO CodeWeb (CodeID, [FILE], TextBody, Title, Description, [Size]) VALUES (" & CInt(_currentNode.Tag) & ", @FILE, " & "@TextBody, '" & sURL.Substring(sURL.LastIndexOf("/"c) + 1).Replace("'", "''") & _

@@ -305,11 +305,12 @@ Partial Public Class MainForm
 
     Private Sub LaunchCodeLib(ByVal Sender As Object, ByVal e As EventArgs)
         Try
-            ' Starts CodeLib.exe from the folder that holds the config file. Any exception is
-            ' dropped, so a failed start shows nothing.
+            ' Starts CodeLib.exe from the folder that holds the config file. A failed start is
+            ' shown.
             Process.Start(System.IO.Path.GetDirectoryName(AppSettings.ConfigPath) & _
                     System.IO.Path.DirectorySeparatorChar & "CodeLib.exe")
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 

@@ -8,7 +8,7 @@ Imports System.Runtime.InteropServices
 <ProgId("CodeLibWeb.MemoryManagement")> _
 <ClassInterface(ClassInterfaceType.None)> _
 Public Class MemoryManager
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal process As IntPtr, ByVal minimumWorkingSetSize As Integer, ByVal maximumWorkingSetSize As Integer) As Integer
+    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal process As IntPtr, ByVal minimumWorkingSetSize As IntPtr, ByVal maximumWorkingSetSize As IntPtr) As Integer
 
     ''' <summary>
     ''' 釋放記憶體：呼叫 GC 回收記憶體並調用 API 釋放內存
@@ -21,7 +21,7 @@ Public Class MemoryManager
         If Environment.OSVersion.Platform = PlatformID.Win32NT Then
             ' Passing -1 for both sizes removes as many pages as possible from the working set.
             ' Those pages come back on next access, so allocations are not reduced.
-            SetProcessWorkingSetSize(Process.GetCurrentProcess.Handle, -1, -1)
+            SetProcessWorkingSetSize(Process.GetCurrentProcess.Handle, New IntPtr(-1), New IntPtr(-1))
         End If
     End Sub
 

@@ -67,8 +67,9 @@ Public Class PasswordForm
         MessageBox.Show("The password has been set.", "Set Password for " + AppSettings.ExtraSetting + "", MessageBoxButtons.OK, MessageBoxIcon.Information)
       Catch ex As Exception
         ' On failure the stored suffix is not changed, so later connections still use the old
-        ' password.
+        ' password; the failure is shown.
         Me.passwordSet = False
+        MessageBox.Show(ex.Message, strCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
       End Try
     End If
     AppSettings.IsConfigured = False

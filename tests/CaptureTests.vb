@@ -66,6 +66,35 @@ Public Class CaptureTests
     End Sub
 
     <Fact>
+    Public Sub ASheetsImportPointsAtItsCopyAndADataImportStays()
+        Dim page As String = NewSite()
+        System.IO.File.WriteAllText(Path.Combine(Path.GetDirectoryName(page), "more.css"), "p { color: blue }")
+        System.IO.File.WriteAllText(Path.Combine(Path.GetDirectoryName(page), "style.css"), "@import ""more.css"";" & vbLf & "@import url(data:text/css,b{color:red});")
+        Dim library As String = SaveWith(Sub() Call New Connect().OnSave(HtmlPage.Load(page)))
+        Dim parts As Dictionary(Of String, Byte()) = Nothing
+        Dim html As String = StoredPage(library, parts)
+        Dim sheet As String = System.Text.Encoding.Default.GetString(parts(Sources(html, "href=""([^""]+\.css)""").Single()))
+        Assert.Contains("@import url(data:text/css,b{color:red});", sheet)
+        Assert.Contains("p { color: blue }", System.Text.Encoding.Default.GetString(parts(Sources(sheet, "@import url\(([^)]+\.css)\)").Single())))
+    End Sub
+
+    <Fact>
+    Public Sub AnArchiveThatCantBeWrittenIsReportedOnceAndNothingStored()
+        Dim reported As Timer = Nothing
+        Dim upgrade As Timer = Nothing
+        Dim library As String = SaveWith(Sub() Call New Connect().OnSave(HtmlPage.Load(NewSite())),
+            Sub(form)
+                Directory.CreateDirectory(MainForm.CacheFolder & "1.mht")
+                reported = AnswerMessage("Error")
+                upgrade = AnswerMessage("Upgrade Ver 7.2/7.7")
+            End Sub)
+        Assert.False(reported.Enabled)
+        Assert.True(upgrade.Enabled)
+        upgrade.Dispose()
+        Assert.Empty(Query(library, "SELECT ID FROM CodeWeb"))
+    End Sub
+
+    <Fact>
     Public Sub ASavedFramesetHoldsBothFramesTextAndPages()
         Dim folder As String = NewFolder()
         System.IO.File.WriteAllBytes(Path.Combine(folder, "pic.png"), Picture)

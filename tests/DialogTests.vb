@@ -24,29 +24,51 @@ Public Class DialogTests
             End Sub)
     End Sub
 
-    <Fact>
-    Public Sub SetPasswordGivesTheLibraryAPasswordThatALaterOpenNeeds()
-        Dim library As String = NewLibrary()
+    ''' <summary>Sets the library's password with the toolbar's Password; gives the timer that
+    ''' answers the dialog's message box.</summary>
+    Private Shared Function SetPassword(ByVal library As String, ByVal password As String) As Timer
+        Dim answer As Timer = Nothing
         Remember(library)
         WithDialog(Of MainForm)(Sub() Call New Connect().OnSave(NewPage("<html><body>x</body></html>")),
             Sub(form)
                 WhenShown(Function(f) TypeOf f Is PasswordForm,
                     Sub(f)
                         Dim passwordForm As PasswordForm = CType(f, PasswordForm)
-                        passwordForm.NewPasswordBox.Text = "secret"
-                        passwordForm.ConfirmBox.Text = "secret"
-                        AnswerMessage("Set Password for snips.mdb")
+                        passwordForm.NewPasswordBox.Text = password
+                        passwordForm.ConfirmBox.Text = password
+                        answer = AnswerMessage("Set Password for snips.mdb")
                         passwordForm.OkButton.PerformClick()
                     End Sub)
                 ToolBar(form).Items(9).PerformClick()
             End Sub)
+        Return answer
+    End Function
+
+    ''' <summary>Opens the library with the given password, as the dialog does.</summary>
+    Private Shared Sub OpenWith(ByVal library As String, ByVal password As String)
         Dim page As New ChildPage With {.DatabasePath = library}
         AppSettings.ExtraSetting = "check"
-        AppSettings.LookupTable("check") = ";Jet OLEDB:Database Password=wrong"
-        Assert.Equal("Not a valid password.", Assert.ThrowsAny(Of Exception)(Sub() page.OpenConnection()).Message)
-        AppSettings.LookupTable("check") = ";Jet OLEDB:Database Password=secret"
+        AppSettings.LookupTable("check") = ";Jet OLEDB:Database Password=" & password
         page.OpenConnection()
         page.CloseConnection()
+    End Sub
+
+    <Fact>
+    Public Sub SetPasswordGivesTheLibraryAPasswordThatALaterOpenNeeds()
+        Dim library As String = NewLibrary()
+        SetPassword(library, "secret")
+        Assert.Equal("Not a valid password.", Assert.ThrowsAny(Of Exception)(Sub() OpenWith(library, "wrong")).Message)
+        OpenWith(library, "secret")
+    End Sub
+
+    <Fact>
+    Public Sub APasswordThatCantBeSetIsReportedAndTheLibraryKeepsNone()
+        Dim library As String = NewLibrary()
+        IO.Directory.CreateDirectory(library & "2")
+        Dim reported As Timer = SetPassword(library, "secret")
+        Assert.False(reported.Enabled)
+        reported.Dispose()
+        OpenWith(library, "wrong")
     End Sub
 
     <Fact>

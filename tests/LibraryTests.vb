@@ -3,8 +3,8 @@ Imports CodeLibWeb
 Public Class LibraryTests
 
     ''' <summary>A library holding A (with the child B) and C.</summary>
-    Private Shared Function LibraryWithItems() As String
-        Dim library As String = NewLibrary()
+    Private Shared Function LibraryWithItems(Optional ByVal name As String = "snips.mdb") As String
+        Dim library As String = NewLibrary(name)
         Query(library, "INSERT INTO CodeItems (ID, Description, iSort, ParentID) VALUES (1, 'A', 1, 0), (2, 'B', 2, 1), (3, 'C', 3, 0)")
         Return library
     End Function
@@ -109,8 +109,24 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub DeletingALibraryRemovesItsFileAndItsSettingsEntry()
+    Public Sub TheRootIsNotDeletedAndNoQuestionAsked()
         Dim library As String = LibraryWithItems()
+        Remember(library)
+        WithLibraryDialog(
+            Sub(form)
+                form.CodeItemsTree.SelectedNode = form.CodeItemsTree.Nodes(0)
+                Dim asked As Timer = AnswerMessage("Confirm Node Delete", DialogResult.Yes)
+                ToolBar(form).Items(8).PerformClick()
+                Assert.True(asked.Enabled)
+                asked.Dispose()
+                Assert.Equal("snips.mdb", LibraryNode(form).Text)
+            End Sub)
+        Assert.True(IO.File.Exists(library))
+    End Sub
+
+    <Fact>
+    Public Sub DeletingALibraryRemovesItsFileAndItsSettingsEntry()
+        Dim library As String = LibraryWithItems("Bob's snips.mdb")
         IO.File.WriteAllText(AppSettings.ConfigPath, "<CodeLib><DB name=""" & library & """ /><DB name=""other.mdb"" /></CodeLib>")
         Remember(library)
         WithLibraryDialog(

@@ -48,8 +48,9 @@ Public Module Support
         SaveSetting("fishCodeLib", "WEB", "AccessRun", "False")
     End Sub
 
-    ''' <summary>Runs step on the form on top once it fits, from the UI thread's timer.</summary>
-    Public Sub WhenShown(ByVal fits As Func(Of Form, Boolean), ByVal [step] As Action(Of Form))
+    ''' <summary>Runs step on the form on top once it fits, from the UI thread's timer, which is
+    ''' given back: it stays enabled while no such form has shown.</summary>
+    Public Function WhenShown(ByVal fits As Func(Of Form, Boolean), ByVal [step] As Action(Of Form)) As Timer
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
@@ -60,7 +61,8 @@ Public Module Support
                 [step](form)
             End Sub
         timer.Start()
-    End Sub
+        Return timer
+    End Function
 
     ''' <summary>Runs start, which shows a modal T; step runs once it is up, and the dialog is
     ''' closed after it unless step closed it. A failure in step is thrown here. With nested, a
@@ -92,13 +94,13 @@ Public Module Support
     End Sub
 
     ''' <summary>Answers the next message box with its caption, by its default button.</summary>
-    Public Sub AnswerMessage(ByVal caption As String, Optional ByVal answer As DialogResult = DialogResult.OK)
-        WhenShown(Function(f) f.Text = caption,
+    Public Function AnswerMessage(ByVal caption As String, Optional ByVal answer As DialogResult = DialogResult.OK) As Timer
+        Return WhenShown(Function(f) f.Text = caption,
             Sub(f)
                 f.DialogResult = answer
                 f.Close()
             End Sub)
-    End Sub
+    End Function
 
     Public Function ToolBar(ByVal form As Form) As ToolStrip
         Return form.Controls.OfType(Of ToolStrip)().Single()
