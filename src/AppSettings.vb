@@ -13,16 +13,16 @@ Module AppSettings
     ''' CodeLib.xml must sit in the same folder.
     ''' </summary>
     Public ConfigPath As String = MainForm.GetShortDirectoryPath(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\CodeLib.xml"
-    Public ExtraSetting As String = ""
-    Public ReservedText As String
-    Public LookupTable As System.Collections.Hashtable = New System.Collections.Hashtable
+    Public CurrentDatabaseName As String = ""
+    Public CurrentDatabasePath As String
+    Public DatabasePasswords As System.Collections.Hashtable = New System.Collections.Hashtable
     ''' <summary>
     ''' This ends at "Data Source=", so a database path must be appended before use.
     ''' </summary>
     Public ConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source="
     Public Languages() As String = {"ASP3/XHTML", "BAT", "C#", "C++.NET", "Coco", "HTML", "Java", "JavaScript", "PHP", "TeX", "VBNET", "XML/XSL", "SQL", "Regex", "Jay", "Pascal", "VS-C#", "TCL/TK", "ILAsm"}
     Public AppName As String = "fishCodeLib"
-    Public IsConfigured As Boolean = False
+    Public IsBusy As Boolean = False
 
     Public Const Unset As Int32 = 0
     Public Const MaxCount As Int32 = 99999999

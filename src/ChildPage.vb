@@ -10,9 +10,9 @@ Partial Public Class ChildPage
     ''' <summary>
     ''' The setter can replace the whole collection, so callers may hold a stale reference.
     ''' </summary>
-    Private Col As New Collection
+    Private _items As New Collection
 
-    Private strKey As String
+    Private _databasePath As String
     Private _connection As OleDbConnection
 
     Public Sub New()
@@ -20,10 +20,10 @@ Partial Public Class ChildPage
 
     Public Property Items() As Collection
         Get
-            Return Col
+            Return _items
         End Get
         Set(ByVal Value As Collection)
-            Col = Value
+            _items = Value
         End Set
     End Property
 
@@ -32,7 +32,7 @@ Partial Public Class ChildPage
     ''' DatabasePath must be set before this is called.
     ''' </summary>
     Public Sub OpenConnection()
-        _connection = New OleDbConnection(AppSettings.ConnectionString & DatabasePath & AppSettings.LookupTable(AppSettings.ExtraSetting).ToString)
+        _connection = New OleDbConnection(AppSettings.ConnectionString & DatabasePath & AppSettings.DatabasePasswords(AppSettings.CurrentDatabaseName).ToString)
         _connection.Open()
     End Sub
 
@@ -56,10 +56,10 @@ Partial Public Class ChildPage
 
     Public Property DatabasePath() As String
         Get
-            Return strKey
+            Return _databasePath
         End Get
         Set(ByVal Value As String)
-            strKey = Value
+            _databasePath = Value
         End Set
     End Property
 

@@ -19,7 +19,6 @@ Partial Public Class MainForm
         Dim intBegin As Integer = UrlTextBox.Text.IndexOf("/"c, 8) + 1
         Dim intEnd As Integer = UrlTextBox.Text.LastIndexOf("/"c) + 1
         _baseFolder = UrlTextBox.Text.Substring(intBegin, intEnd - intBegin)
-        Dim cols As New ArrayList()
         Dim ele As IHTMLElement = IE_Doc.body.parentElement
         GetOuterHtml(strResult, ele)
         For Each o As Object In CType(IE_Doc.all.tags("FRAME"), IHTMLElementCollection)
@@ -177,7 +176,7 @@ Partial Public Class MainForm
         Catch ex As Exception
             If Not aFS Is Nothing Then aFS.Close()
             objResult = -1
-            MessageBox.Show(ex.Message.ToString, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         If Not AppSettings.DbCommand Is Nothing Then AppSettings.DbCommand.Dispose()
         InsertPageRecord = CInt(objResult)
@@ -243,8 +242,8 @@ Partial Public Class MainForm
                         If SaveMode = _WebSaveMode.SelImage Then
                             textBody = New StringBuilder
                             textBody.Append("<html><head><title>" & Document.title & "</title></head><body>")
-                            For Each varCode As String In _pendingItems
-                                textBody.Append("<p align='center'><img src='" & varCode & "' border=0></p>")
+                            For Each imagePath As String In _pendingItems
+                                textBody.Append("<p align='center'><img src='" & imagePath & "' border=0></p>")
                             Next
                             textBody.Append("</body></html>")
                             strReturn = SaveDocumentWithSuffix(textBody.ToString, Document, Path.GetFileNameWithoutExtension(_filePath) & ".htm", "")
@@ -308,7 +307,7 @@ Partial Public Class MainForm
     ''' Case-insensitive; two Nothing values compare equal.
     ''' </summary>
     Private Function EqualsIgnoreCase(ByVal tagName As String, ByVal tagName2 As String) As Boolean
-        Return CBool(IIf(String.Compare(tagName, tagName2, True) = 0, True, False))
+        Return String.Compare(tagName, tagName2, True) = 0
     End Function
 #End Region
 

@@ -30,7 +30,7 @@ Partial Public Class MainForm
             End If
         End Try
 
-        Dim sURL As String
+        Dim sTitle As String
 
         Call BuildTree()
 
@@ -50,9 +50,9 @@ Partial Public Class MainForm
             If iWait >= 2000 Then Exit Do
         Loop
 
-        sURL = Document.title.Trim
+        sTitle = Document.title.Trim
         ' Falls back to the URL when the title is blank.
-        NodeText.Text = IIf(sURL = "", Document.url.Trim, Document.title.Trim).ToString
+        NodeText.Text = IIf(sTitle = "", Document.url.Trim, Document.title.Trim).ToString
         If Document.url.Trim.StartsWith("file://") Then
             UrlTextBox.Text = DecodeUrl(Document.url.Trim)
         Else
@@ -60,7 +60,7 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Private Sub OnFormClosing(ByVal eventSender As System.Object, ByVal eventArgs As System.ComponentModel.CancelEventArgs)
+    Private Sub OnDialogClosing(ByVal eventSender As System.Object, ByVal eventArgs As System.ComponentModel.CancelEventArgs)
         Dim bSaveState As Boolean = CBool(GetSetting(AppSettings.AppName, "Settings", "SaveState", "False"))
         If bSaveState Then
             If Not CodeItemsTree.SelectedNode Is Nothing AndAlso Not CodeItemsTree.SelectedNode.Tag Is Nothing Then
@@ -83,22 +83,21 @@ Partial Public Class MainForm
 
         End Try
 
-        Dim jjj As Integer = 0
-        Dim ojj As ChildPage
-        For Each ojj In ActiveInstances
-            _currentItem = CType(ActiveInstances(ojj.Text), ChildPage)
+        Dim index As Integer = 0
+        Dim page As ChildPage
+        For Each page In ActiveInstances
+            _currentItem = CType(ActiveInstances(page.Text), ChildPage)
             ' Entries are numbered Database0, Database1 and so on in collection order, and each
             ' connection is closed once its path is saved.
-            SaveSetting(AppSettings.AppName, "Settings\DB", CStr("Database" & jjj.ToString), CType(ActiveInstances(ojj.Text), ChildPage).DatabasePath)
-            Call CType(ActiveInstances(ojj.Text), ChildPage).CloseConnection()
-            jjj += 1
+            SaveSetting(AppSettings.AppName, "Settings\DB", "Database" & index, CType(ActiveInstances(page.Text), ChildPage).DatabasePath)
+            Call CType(ActiveInstances(page.Text), ChildPage).CloseConnection()
+            index += 1
         Next
 
-        Dim sDefaultDB As String
-        sDefaultDB = CreateTempFolder("CodeWeb")
+        CreateTempFolder("CodeWeb")
 
         ActiveInstances = New Collection
-        Call AppSettings.LookupTable.Clear()
+        Call AppSettings.DatabasePasswords.Clear()
         Call MemoryManager.TrimWorkingSet()
     End Sub
 
@@ -108,23 +107,23 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub SavePageToDatabase(ByVal sURL As String)
+    Private Sub SaveFlashFile(ByVal sURL As String)
 
-        Dim sAppPath As String
-        Dim fnComplete As FileInfo
+        Dim sCachePath As String
+        Dim downloadedFile As FileInfo
 
         ' The cache file is named after the node's Tag, so downloading again for the same node
         ' overwrites it.
-        sAppPath = CacheFolder & _currentNode.Tag.ToString
-        _filePath = sAppPath & ".swf"
+        sCachePath = CacheFolder & _currentNode.Tag.ToString
+        _filePath = sCachePath & ".swf"
 
         'make temp file remote file
         Dim hResult As Integer = WindowsAPI.URLDownloadToFile(0, sURL, _filePath, 0, 0)
-        fnComplete = New FileInfo(_filePath)
+        downloadedFile = New FileInfo(_filePath)
 
         ' A record is inserted only when the download succeeded, so an older cached file is not
         ' stored in its place.
-        If hResult = 0 AndAlso fnComplete.Exists Then
+        If hResult = 0 AndAlso downloadedFile.Exists Then
             ' Keeps the URL only up to and including ".swf" (in either case), which drops any
             ' query string; a URL without it is kept whole. The title is the file name after the
             ' last "/".
@@ -132,7 +131,7 @@ Partial Public Class MainForm
             ' Quotes are doubled for the SQL literals, and the file body and text go in as
             ' parameters.
             _sqlText = "INSERT INTO CodeWeb (CodeID, [FILE], TextBody, Title, Description, [Size]) VALUES (" & CInt(_currentNode.Tag) & ", @FILE, " & "@TextBody, '" & sURL.Substring(sURL.LastIndexOf("/"c) + 1).Replace("'", "''") & _
-                "', '" & sURL.Replace("'", "''") & "', " & fnComplete.Length & ")"
+                "', '" & sURL.Replace("'", "''") & "', " & downloadedFile.Length & ")"
             Call InsertPageRecord(_sqlText, _filePath, _currentItem.Connection, " ")
         End If
 

@@ -1,6 +1,5 @@
 Imports CodeLib
 Imports CodeLib.Html
-Imports CodeLibWin
 Imports System.Web
 Imports System.Text
 Imports System.IO
@@ -179,42 +178,42 @@ Partial Public Class MainForm
 	Private Sub ProcessCss(ByRef hs As ArrayList, ByRef sb As StringBuilder, ByVal strRelativeWebPath As String)
 		Dim mc As MatchCollection = _importPattern.Matches(sb.ToString())
 		For Each match As Match In mc
-			Dim strImgPath As String
-			Dim strfwd As String
+			Dim strImportPath As String
+			Dim strLocalPath As String
 			Dim strSubPath As String
 			If match.Success Then
-				strImgPath = match.Groups(3).ToString().Trim()
-				If strImgPath <> "" Then
+				strImportPath = match.Groups(3).ToString().Trim()
+				If strImportPath <> "" Then
 					' File.Exists can throw on malformed path text. Such paths fall through and
 					' are treated as not yet local.
 					Try
-						If System.IO.File.Exists(strImgPath) Then
+						If System.IO.File.Exists(strImportPath) Then
 							Continue For
 						End If
 					Catch ex As Exception
 					End Try
 
 					strSubPath = ""
-					strfwd = FormatUrl(strImgPath, sb, strRelativeWebPath, strSubPath, False, "")
+					strLocalPath = FormatUrl(strImportPath, sb, strRelativeWebPath, strSubPath, False, "")
 					' The import is added to _pendingItems before recursing into it. This stops
 					' import cycles from recursing forever, and each imported file is rewritten
 					' only once.
-					If _pendingItems.IndexOf(strfwd) = -1 AndAlso System.IO.File.Exists(strfwd) Then
-						_pendingItems.Add(strfwd)
-						Dim sr As StreamReader = New StreamReader(strfwd, System.Text.Encoding.Default)
+					If _pendingItems.IndexOf(strLocalPath) = -1 AndAlso System.IO.File.Exists(strLocalPath) Then
+						_pendingItems.Add(strLocalPath)
+						Dim sr As StreamReader = New StreamReader(strLocalPath, System.Text.Encoding.Default)
 						Dim strCssText As String = sr.ReadToEnd()
 						sr.Close()
 						Dim sbCss As StringBuilder = New StringBuilder(strCssText)
 						ProcessCss(hs, sbCss, strSubPath)
 						RewriteCssUrls(hs, sbCss, strSubPath)
-						Dim sw As StreamWriter = New StreamWriter(strfwd, False, System.Text.Encoding.Default)
+						Dim sw As StreamWriter = New StreamWriter(strLocalPath, False, System.Text.Encoding.Default)
 						sw.Write(sbCss.ToString())
 						sw.Flush()
 						sw.Close()
 					End If
 					' An import FormatUrl can't give a copy for (such as a data: one) stays as written.
-					If strfwd <> "" Then
-						sb.Replace(strImgPath, strfwd)
+					If strLocalPath <> "" Then
+						sb.Replace(strImportPath, strLocalPath)
 					End If
 				End If
 			End If
@@ -243,14 +242,14 @@ Partial Public Class MainForm
 				Dim strImgPath As String = match.Groups(2).ToString().Trim()
 				If strImgPath <> "" Then
 					Dim strExtra As String = ""
-					Dim strfwd As String = FormatUrl(strImgPath, sb, strRelativeWebPath, strExtra, True, "")
-					If strfwd <> "" Then
+					Dim strLocalPath As String = FormatUrl(strImgPath, sb, strRelativeWebPath, strExtra, True, "")
+					If strLocalPath <> "" Then
 						' The parentheses are included and the untrimmed group is used, so only
 						' url(...) occurrences are replaced and plain text with the same path is
 						' left alone.
-						sb.Replace("(" & match.Groups(2).ToString() & ")", "(" & strfwd & ")")
-						If _pendingItems.IndexOf(strfwd) = -1 Then
-							_pendingItems.Add(strfwd)
+						sb.Replace("(" & match.Groups(2).ToString() & ")", "(" & strLocalPath & ")")
+						If _pendingItems.IndexOf(strLocalPath) = -1 Then
+							_pendingItems.Add(strLocalPath)
 						End If
 					End If
 				End If

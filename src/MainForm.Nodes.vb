@@ -30,15 +30,15 @@ Partial Public Class MainForm
             Dim pageName As String = Split(_currentNode.FullPath, "\")(1)
             ' The settings write runs only when the page changes, so moving within one page costs
             ' no save.
-            If pageName <> AppSettings.ExtraSetting Then
+            If pageName <> AppSettings.CurrentDatabaseName Then
                 Try
                     ' If the lookup throws, _currentItem keeps the previous page.
                     _currentItem = CType(ActiveInstances(Split(_currentNode.FullPath, "\")(1)), ChildPage)
                 Catch ex As Exception
                 End Try
-                AppSettings.ReservedText = _currentItem.DatabasePath
-                AppSettings.ExtraSetting = _currentItem.Text
-                SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.ExtraSetting, True)
+                AppSettings.CurrentDatabasePath = _currentItem.DatabasePath
+                AppSettings.CurrentDatabaseName = _currentItem.Text
+                SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.CurrentDatabaseName, True)
             End If
         Else
             Me.Text = "Code Library"
@@ -53,9 +53,7 @@ Partial Public Class MainForm
     Public Shared Sub CollectNodes(ByVal node As TreeNode, ByRef arr_node() As TreeNode, ByRef intX As Integer, ByVal bIsChecked As Boolean)
         While (Not node Is Nothing)
             If bIsChecked Then
-                Dim CheckNode As TreeNode
-                CheckNode = node
-                If CheckNode.Checked Then
+                If node.Checked Then
                     intX = intX + 1
                     arr_node(intX) = node
                 End If
@@ -127,8 +125,8 @@ Partial Public Class MainForm
 
     Private Sub LoadSelectedNode()
         CodeItemsTree.Focus()
-        ' IsConfigured stays True only while the selection loads.
-        AppSettings.IsConfigured = True
+        ' IsBusy stays True only while the selection loads.
+        AppSettings.IsBusy = True
         Me.Cursor = Cursors.WaitCursor
         _currentNode = CodeItemsTree.SelectedNode
         _toolBar.Items(5).Enabled = True
@@ -144,7 +142,7 @@ Partial Public Class MainForm
         End If
 
         HandleNodeSelected(Me, Nothing)
-        AppSettings.IsConfigured = False
+        AppSettings.IsBusy = False
         Me.Cursor = Cursors.Default
     End Sub
 

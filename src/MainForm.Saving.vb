@@ -52,8 +52,7 @@ Partial Public Class MainForm
             sUrl = UrlTextBox.Text.Trim
             ' The URL is cut to its first 240 characters, e.g. a 300-character URL keeps
             ' characters 0 to 239.
-            Dim dIdx As Integer = sUrl.Length
-            If dIdx > 240 Then
+            If sUrl.Length > 240 Then
                 sUrl = sUrl.Substring(0, 240)
             End If
             If SaveMode = _WebSaveMode.LinkOnly Then
@@ -69,7 +68,7 @@ Partial Public Class MainForm
                     AppSettings.DbCommand.Dispose()
                 End If
             ElseIf UrlTextBox.Text.ToLower.EndsWith(".swf") Then
-                SavePageToDatabase(sUrl)
+                SaveFlashFile(sUrl)
             Else
                 StatusPanel.Text = "Parsing Object..."
                 If SaveMode = _WebSaveMode.FlashOnly Then
@@ -79,15 +78,15 @@ Partial Public Class MainForm
                     Dim objMatches As MatchCollection = _embedRegex.Matches(oStr.ToString)
 
                     Dim mtch As Match
-                    Dim sTemp As String
+                    Dim sSource As String
                     For Each mtch In objMatches
                         If mtch.Success Then
-                            sTemp = mtch.Groups.Item(1).ToString.Trim
-                            If sTemp <> "" Then
-                                If Not sTemp.StartsWith("http://") Then
-                                    ResolveUrl(sTemp, UrlTextBox.Text)
+                            sSource = mtch.Groups.Item(1).ToString.Trim
+                            If sSource <> "" Then
+                                If Not sSource.StartsWith("http://") Then
+                                    ResolveUrl(sSource, UrlTextBox.Text)
                                 End If
-                                SavePageToDatabase(sTemp)
+                                SaveFlashFile(sSource)
                             End If
                         End If
                     Next
@@ -110,7 +109,7 @@ Partial Public Class MainForm
                         End If
                     Catch ex As Exception
                         bOK = False
-                        MessageBox.Show(ex.Message.ToString, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                     If bOK Then
                         ' A non-blank _fallbackBody takes precedence over the MHTML text.
@@ -186,7 +185,7 @@ Partial Public Class MainForm
                                 AppSettings.DbCommand.ExecuteNonQuery()
                                 AppSettings.DbCommand.Dispose()
                             Catch ex4 As Exception
-                                MessageBox.Show(ex4.Message.ToString, "Upgrade Ver 7.2/7.7", MessageBoxButtons.OK)
+                                MessageBox.Show(ex4.Message, "Upgrade Ver 7.2/7.7", MessageBoxButtons.OK)
                             End Try
                         End Try
                     End If
@@ -218,12 +217,12 @@ Partial Public Class MainForm
     Private Sub HandleEnterKey(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs)
         Select Case e.KeyCode
             Case Keys.Enter
-                ' IsConfigured guards against re-entry. Enter starts a save only when none is
+                ' IsBusy guards against re-entry. Enter starts a save only when none is
                 ' already running through this handler; otherwise the key is marked handled.
-                If Not AppSettings.IsConfigured Then
-                    AppSettings.IsConfigured = True
+                If Not AppSettings.IsBusy Then
+                    AppSettings.IsBusy = True
                     SaveItem(Me, Nothing)
-                    AppSettings.IsConfigured = False
+                    AppSettings.IsBusy = False
                 Else
                     e.Handled = True
                     Return
@@ -275,7 +274,7 @@ Partial Public Class MainForm
 
         Public WriteOnly Property Url() As String
             Set(ByVal value As String)
-                _url2 = value
+                _url = value
             End Set
         End Property
 
@@ -285,7 +284,7 @@ Partial Public Class MainForm
             End Set
         End Property
 
-        Private _url2 As String
+        Private _url As String
         Private _destination As String
 
 #End Region
@@ -294,7 +293,7 @@ Partial Public Class MainForm
 
         Public Sub Download()
 
-            CodeLib.Win32.WindowsAPI.URLDownloadToFile(0, _url2, _destination, 0, 0)
+            CodeLib.Win32.WindowsAPI.URLDownloadToFile(0, _url, _destination, 0, 0)
 
         End Sub
 

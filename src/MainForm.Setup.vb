@@ -37,7 +37,7 @@ Partial Public Class MainForm
         _toolBar = New ToolBarEx
         _toolBar.Dock = DockStyle.Top
         _toolBar.LayoutStyle = ToolStripLayoutStyle.Flow
-        Dim handlers As System.EventHandler() = {AddressOf BrowseDatabases, AddressOf OnNewClick, AddressOf OnOpenClick, AddressOf OnExpandAllClick, AddressOf CollapseAllNodes, AddressOf OnAddNodeClick, AddressOf LaunchCodeLib, AddressOf StartNodeEdit, AddressOf OnDeleteNodeClick, AddressOf OnSetPasswordClick, AddressOf OnExitClicked}
+        Dim handlers As System.EventHandler() = {AddressOf BrowseDatabases, AddressOf OnCloseClick, AddressOf OnReloadClick, AddressOf OnExpandAllClick, AddressOf CollapseAllNodes, AddressOf OnAddNodeClick, AddressOf LaunchCodeLib, AddressOf StartNodeEdit, AddressOf OnDeleteNodeClick, AddressOf OnSetPasswordClick, AddressOf OnExitClicked}
         Dim names As String() = {"Open", "Close", "Reload", "Expand", "Collapse", "Add", "CodeLib", "Rename", "Delete", "Password", "Exit"}
         Dim tips As String() = {"Open libraries", "Close the current library", "Reload the current library", "Expand all nodes", "Collapse all nodes", "Add a node under the selected one", "Start CodeLib", "Rename the selected node", "Delete the selected node", "Set the current library's password", "Exit"}
         For i As Integer = 0 To handlers.Length - 1
@@ -59,7 +59,7 @@ Partial Public Class MainForm
         AddHandler CodeItemsTree.AfterLabelEdit, AddressOf OnNodeLabelEdited
         AddHandler SaveButton.Click, AddressOf SaveItem
         AddHandler NodeText.KeyDown, AddressOf HandleEnterKey
-        AddHandler Me.Closing, AddressOf OnFormClosing
+        AddHandler Me.Closing, AddressOf OnDialogClosing
     End Sub
 
     ''' <summary>
@@ -103,12 +103,12 @@ Partial Public Class MainForm
             CType(page.Items("0"), TreeNode).Remove()
             page.Items = New Collection
         Else
-            Dim previousSetting As String = AppSettings.ExtraSetting
+            Dim previousSetting As String = AppSettings.CurrentDatabaseName
             page = New ChildPage
             page.DatabasePath = Path.GetFullPath(databasePath)
             page.Text = name
-            AppSettings.LookupTable(name) = ""
-            AppSettings.ExtraSetting = name
+            AppSettings.DatabasePasswords(name) = ""
+            AppSettings.CurrentDatabaseName = name
             Do
                 Try
                     page.OpenConnection()
@@ -117,8 +117,8 @@ Partial Public Class MainForm
                     Dim passwordDialog As New PasswordForm
                     passwordDialog.PasswordMode = 1
                     If Not passwordDialog.ShowPasswordDialog() Then
-                        AppSettings.LookupTable.Remove(name)
-                        AppSettings.ExtraSetting = previousSetting
+                        AppSettings.DatabasePasswords.Remove(name)
+                        AppSettings.CurrentDatabaseName = previousSetting
                         Return
                     End If
                 End Try
@@ -126,8 +126,8 @@ Partial Public Class MainForm
             ActiveInstances.Add(page, name)
         End If
         _currentItem = page
-        AppSettings.ExtraSetting = name
-        AppSettings.ReservedText = page.DatabasePath
+        AppSettings.CurrentDatabaseName = name
+        AppSettings.CurrentDatabasePath = page.DatabasePath
 
         Dim libraryNode As TreeNode = CodeItemsTree.Nodes(0).Nodes.Add(name)
         libraryNode.Tag = 0

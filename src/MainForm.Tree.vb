@@ -84,18 +84,18 @@ Partial Public Class MainForm
         If CInt(_currentNode.Tag) = 0 Then
 
             If del_results = Windows.Forms.DialogResult.Yes Then
-                Dim temp_mht_file_name As String
+                Dim databasePath As String
 
-                temp_mht_file_name = AppSettings.ReservedText
+                databasePath = AppSettings.CurrentDatabasePath
 
-                ' The database is closed through SelectItem before any of its files are deleted.
-                SelectItem("", True)
+                ' The database is closed before any of its files are deleted.
+                CloseDatabase("", True)
 
                 System.Threading.Thread.Sleep(500)
 
                 ' Cache files are named after the database file name. For example,
                 ' C:\lib\snips.mdb matches snips.mdb-*.mht in CacheFolder.
-                Dim cache_files() As String = Directory.GetFiles(CacheFolder, Path.GetFileName(temp_mht_file_name) & "-*.mht")
+                Dim cache_files() As String = Directory.GetFiles(CacheFolder, Path.GetFileName(databasePath) & "-*.mht")
 
                 ' Each failed cache delete is ignored, so one locked file does not stop the
                 ' others.
@@ -109,9 +109,9 @@ Partial Public Class MainForm
 
                 Try
                     ' A failure here is reported, but the config entries are still removed.
-                    Call IO.File.Delete(temp_mht_file_name)
+                    Call IO.File.Delete(databasePath)
                 Catch ex As Exception
-                    MessageBox.Show(ex.Message.ToString, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
                 ' With no resolver, loading the config does not fetch external DTDs or entities.
@@ -123,7 +123,7 @@ Partial Public Class MainForm
                     ' Every DB entry whose name equals the full path is selected, so duplicates go
                     ' too. The path goes in as concat() of its pieces between apostrophes, so an
                     ' apostrophe in it stays part of the name.
-                    AppSettings.NodeList = .SelectNodes("/CodeLib/DB[@name=concat('" & temp_mht_file_name.Replace("'", "', ""'"", '") & "', '')]")
+                    AppSettings.NodeList = .SelectNodes("/CodeLib/DB[@name=concat('" & databasePath.Replace("'", "', ""'"", '") & "', '')]")
                 End With
 
                 Dim x As Integer
@@ -348,7 +348,7 @@ Partial Public Class MainForm
         End With
 
         '
-        AppSettings.ExtraSetting = ""
+        AppSettings.CurrentDatabaseName = ""
         '
         LoadSelectedNode()
         '
@@ -376,7 +376,7 @@ Partial Public Class MainForm
         '
         Try
             Directory.SetCurrentDirectory(TempDirectory)
-        Catch FileI_O_Exception As System.Exception
+        Catch ex As System.Exception
         End Try
         '
         Return TempDirectory
@@ -398,12 +398,12 @@ Partial Public Class MainForm
         '
         Dim RegKey As Microsoft.Win32.RegistryKey
 
-        Dim expValue As String
+        Dim stateId As String
         Dim ourKey As String
 
         Dim regKeys() As String
 
-        Dim zipLastOpenedFile As String
+        Dim stateDatabase As String
 
         ' The key is opened writable so entries for missing files can be deleted.
         RegKey = MyRegKey.OpenSubKey(subKey, True)
@@ -430,12 +430,12 @@ Partial Public Class MainForm
 
         If CBool(GetSetting(AppSettings.AppName, "Settings", "SaveState", "False")) = True Then
 
-            expValue = GetSetting(AppSettings.AppName, "Settings", "StateID", "0").ToString
+            stateId = GetSetting(AppSettings.AppName, "Settings", "StateID", "0").ToString
 
-            zipLastOpenedFile = GetSetting(AppSettings.AppName, "Settings", "StateDB", "").ToString
+            stateDatabase = GetSetting(AppSettings.AppName, "Settings", "StateDB", "").ToString
 
             ' Both defaults mean no saved state, so only the root is expanded.
-            If expValue = "0" AndAlso zipLastOpenedFile = "" Then
+            If stateId = "0" AndAlso stateDatabase = "" Then
 
                 Dim FirstTreeNode As Windows.Forms.TreeNode
 
@@ -451,22 +451,22 @@ Partial Public Class MainForm
 
                     ' An unknown StateDB or StateID throws, and the Catch below restores the
                     ' previous item.
-                    _currentItem = CType(ActiveInstances(zipLastOpenedFile), ChildPage)
+                    _currentItem = CType(ActiveInstances(stateDatabase), ChildPage)
 
-                    AppSettings.ReservedText = _currentItem.DatabasePath
-                    AppSettings.ExtraSetting = _currentItem.Text
+                    AppSettings.CurrentDatabasePath = _currentItem.DatabasePath
+                    AppSettings.CurrentDatabaseName = _currentItem.Text
 
-                    SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.ExtraSetting, False)
+                    SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.CurrentDatabaseName, False)
 
-                    CodeItemsTree.SelectedNode = CType(_currentItem.Items(expValue), Windows.Forms.TreeNode)
+                    CodeItemsTree.SelectedNode = CType(_currentItem.Items(stateId), Windows.Forms.TreeNode)
                 Catch ex As Exception
                     _currentItem = previousItem
 
                     If Not previousItem Is Nothing Then
-                        AppSettings.ReservedText = _currentItem.DatabasePath
-                        AppSettings.ExtraSetting = _currentItem.Text
+                        AppSettings.CurrentDatabasePath = _currentItem.DatabasePath
+                        AppSettings.CurrentDatabaseName = _currentItem.Text
 
-                        SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.ExtraSetting, False)
+                        SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.CurrentDatabaseName, False)
                     End If
 
                     CodeItemsTree.Nodes(0).Expand()
@@ -492,8 +492,8 @@ Partial Public Class MainForm
     End Function
 
 
-    Private Sub SelectItem(Optional ByVal stgCloseFilePath As String = "",
-                           Optional ByVal blnCloseCurrent As Boolean = True)
+    Private Sub CloseDatabase(Optional ByVal databaseName As String = "",
+                              Optional ByVal restoreSelection As Boolean = True)
 
         ' The method does nothing when no database is open.
         If ActiveInstances Is Nothing Then Exit Sub
@@ -507,22 +507,22 @@ Partial Public Class MainForm
             End If
 
             '
-            If stgCloseFilePath <> "" Then
+            If databaseName <> "" Then
 
-                Dim blnFileFound As Boolean
+                Dim found As Boolean
 
-                blnFileFound = False
+                found = False
 
-                For Each impWebDocCurItem As ChildPage In ActiveInstances
+                For Each page As ChildPage In ActiveInstances
                     '
-                    If Not (impWebDocCurItem.Text = stgCloseFilePath) Then
+                    If Not (page.Text = databaseName) Then
                         Continue For
                     Else
-                        _currentItem = CType(ActiveInstances(stgCloseFilePath), ChildPage)
+                        _currentItem = CType(ActiveInstances(databaseName), ChildPage)
 
-                        AppSettings.ExtraSetting = stgCloseFilePath
+                        AppSettings.CurrentDatabaseName = databaseName
                         '
-                        blnFileFound = True
+                        found = True
                         '
                         Exit For
                         '
@@ -530,7 +530,7 @@ Partial Public Class MainForm
 
                 Next
 
-                If blnFileFound = False Then Exit Sub
+                If found = False Then Exit Sub
                 '
             End If
 
@@ -538,7 +538,7 @@ Partial Public Class MainForm
 
         ' The close is recorded, then the reader, command and connection are released, and only
         ' then is the item removed.
-        SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-CloseDB", AppSettings.ExtraSetting, True)
+        SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-CloseDB", AppSettings.CurrentDatabaseName, True)
 
         If Not AppSettings.DbReader Is Nothing Then
             AppSettings.DbReader.Close()
@@ -550,8 +550,8 @@ Partial Public Class MainForm
 
         _currentItem.CloseConnection()
 
-        ' ActiveInstances and LookupTable are both keyed by ExtraSetting.
-        ActiveInstances.Remove(AppSettings.ExtraSetting)
+        ' ActiveInstances and DatabasePasswords are both keyed by CurrentDatabaseName.
+        ActiveInstances.Remove(AppSettings.CurrentDatabaseName)
 
         ' Items("0") is the database's own tree node, which is removed below.
         CodeItemsTree.SelectedNode = CType(_currentItem.Items(CStr(0)), TreeNode)
@@ -560,7 +560,7 @@ Partial Public Class MainForm
             _currentItem.Items = New Collection()
         End If
 
-        AppSettings.LookupTable.Remove(AppSettings.ExtraSetting)
+        AppSettings.DatabasePasswords.Remove(AppSettings.CurrentDatabaseName)
 
         CodeItemsTree.SelectedNode.Remove()
 
@@ -570,10 +570,10 @@ Partial Public Class MainForm
             ' The next current item is the first database under the root.
             _currentItem = CType(ActiveInstances(CodeItemsTree.Nodes(0).Nodes(0).Text), ChildPage)
 
-            AppSettings.ExtraSetting = _currentItem.Text
-            AppSettings.ReservedText = _currentItem.DatabasePath
+            AppSettings.CurrentDatabaseName = _currentItem.Text
+            AppSettings.CurrentDatabasePath = _currentItem.DatabasePath
 
-            SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.ExtraSetting, True)
+            SaveAccessSettingAndWait("WEB\Access", IncrementAccessCount() & "-MoveDB", AppSettings.CurrentDatabaseName, True)
         End If
 
         If ActiveInstances Is Nothing OrElse ActiveInstances.Count = 0 Then
@@ -582,7 +582,7 @@ Partial Public Class MainForm
 
         ' Items was emptied above when the closed item had entries. So a selection is restored
         ' only when another database became current.
-        If _currentItem.Items.Count > 0 AndAlso blnCloseCurrent Then
+        If _currentItem.Items.Count > 0 AndAlso restoreSelection Then
             CodeItemsTree.SelectedNode = Nothing
 
             If _currentNode Is Nothing Then

@@ -344,11 +344,11 @@ Partial Public Class MainForm
     ' -------------------------------------------------------------------
     ' Summary:  SaveAccessSettingAndWait
     ' ......................................................................
-    Private Sub SaveAccessSettingAndWait(ByVal appName As String, ByVal settingName As String, ByVal message As String, Optional ByVal wait As Boolean = True)
+    Private Sub SaveAccessSettingAndWait(ByVal section As String, ByVal settingName As String, ByVal message As String, Optional ByVal wait As Boolean = True)
         Dim i As Integer
-        ' The message is stored under the appName section, while the wait always checks the
+        ' The message is stored under the given section, while the wait always checks the
         ' WEB section.
-        SaveSetting(AppSettings.AppName, appName, settingName, message)
+        SaveSetting(AppSettings.AppName, section, settingName, message)
         i = 0
         ' Polls the AccessRun flag every 500 ms, at most 20 times (about 10 seconds). A
         ' missing flag reads as True, so the wait lasts until the flag turns False or the
@@ -363,16 +363,16 @@ Partial Public Class MainForm
         End While
     End Sub
 
-    Private Sub OnNewClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub OnCloseClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
-        Me.SelectItem("", True)
+        Me.CloseDatabase("", True)
 
     End Sub
 
 
-    Private Sub OnOpenClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub OnReloadClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
-        Me.LoadTree(AppSettings.ReservedText, True)
+        Me.LoadTree(AppSettings.CurrentDatabasePath, True)
         LoadSelectedNode()
 
     End Sub

@@ -32,9 +32,9 @@ Public Class PasswordForm
   Private Sub OkButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OkButton.Click
     Dim lcPass As String
     Dim strMessage As String = "The password was not correctly confirmed. Please ensure that the password and confirmation match exactly"
-    Dim strCaption As String = "Set Password for " + AppSettings.ExtraSetting
+    Dim strCaption As String = "Set Password for " + AppSettings.CurrentDatabaseName
     If Me.PasswordMode = 1 Then
-      AppSettings.LookupTable.Item(AppSettings.ExtraSetting) = ";Jet OLEDB:Database Password=" + Me.NewPasswordBox.Text.Trim
+      AppSettings.DatabasePasswords.Item(AppSettings.CurrentDatabaseName) = ";Jet OLEDB:Database Password=" + Me.NewPasswordBox.Text.Trim
       Me.passwordSet = True
     Else
       lcPass = Me.NewPasswordBox.Text.Trim()
@@ -43,11 +43,11 @@ Public Class PasswordForm
         Me.ConfirmBox.Clear()
         MessageBox.Show(strMessage, strCaption + "", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Me.NewPasswordBox.Focus()
-        AppSettings.IsConfigured = False
+        AppSettings.IsBusy = False
         Exit Sub
       End If
       ' The copy sits beside the database, e.g. "data.mdb" becomes "data.mdb2".
-      Dim lcTempFileName As String = AppSettings.ReservedText + "2"
+      Dim lcTempFileName As String = AppSettings.CurrentDatabasePath + "2"
       Dim lcJet As New JRO.JetEngine
       Me.Visible = False
       Try
@@ -57,14 +57,14 @@ Public Class PasswordForm
         End If
         ' Compacting opens the database with the stored password suffix and writes a copy that
         ' carries the new password, so the original file is untouched until this succeeds.
-        lcJet.CompactDatabase(AppSettings.ConnectionString + AppSettings.ReservedText + AppSettings.LookupTable(AppSettings.ExtraSetting).ToString + ";", AppSettings.ConnectionString + lcTempFileName + ";Jet OLEDB:Database Password=" + lcPass + ";")
+        lcJet.CompactDatabase(AppSettings.ConnectionString + AppSettings.CurrentDatabasePath + AppSettings.DatabasePasswords(AppSettings.CurrentDatabaseName).ToString + ";", AppSettings.ConnectionString + lcTempFileName + ";Jet OLEDB:Database Password=" + lcPass + ";")
         ' The original is deleted only after the compact has succeeded, and then the copy takes
         ' its name.
-        System.IO.File.Delete(AppSettings.ReservedText)
-        System.IO.File.Move(lcTempFileName, AppSettings.ReservedText)
+        System.IO.File.Delete(AppSettings.CurrentDatabasePath)
+        System.IO.File.Move(lcTempFileName, AppSettings.CurrentDatabasePath)
         Me.passwordSet = True
-        AppSettings.LookupTable.Item(AppSettings.ExtraSetting) = ";Jet OLEDB:Database Password=" + lcPass
-        MessageBox.Show("The password has been set.", "Set Password for " + AppSettings.ExtraSetting + "", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        AppSettings.DatabasePasswords.Item(AppSettings.CurrentDatabaseName) = ";Jet OLEDB:Database Password=" + lcPass
+        MessageBox.Show("The password has been set.", "Set Password for " + AppSettings.CurrentDatabaseName + "", MessageBoxButtons.OK, MessageBoxIcon.Information)
       Catch ex As Exception
         ' On failure the stored suffix is not changed, so later connections still use the old
         ' password; the failure is shown.
@@ -72,7 +72,7 @@ Public Class PasswordForm
         MessageBox.Show(ex.Message, strCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
       End Try
     End If
-    AppSettings.IsConfigured = False
+    AppSettings.IsBusy = False
     Me.Close()
   End Sub
 
@@ -95,11 +95,11 @@ Public Class PasswordForm
       Case Keys.Enter
         ' OkButton_Click clears this flag on every exit, so a second Enter is ignored only while
         ' a click is under way.
-        If AppSettings.IsConfigured Then
+        If AppSettings.IsBusy Then
           e.Handled = True
           Exit Sub
         Else
-          AppSettings.IsConfigured = True
+          AppSettings.IsBusy = True
         End If
 
         Me.OkButton_Click(Me, Nothing)

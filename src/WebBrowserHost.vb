@@ -38,7 +38,7 @@ Public Class WebBrowserHost
     Private Sub BrowserStatusChange(ByVal sender As Object, ByVal e As BrowserStatusChangeEventArgs) Handles WebBrowser.StatusChange
         RaiseEvent StatusChange(sender, e)
     End Sub
-    Private Sub BrowserNavigate(ByVal sender As Object, ByVal e As BrowserNavigateEventArgs) Handles WebBrowser.CanNavigate
+    Private Sub BrowserNavigating(ByVal sender As Object, ByVal e As BrowserNavigateEventArgs) Handles WebBrowser.CanNavigate
         RaiseEvent Navigating(sender, e)
     End Sub
     Private Sub BrowserNavigateCancel(ByVal sender As Object, ByVal e As BrowserNavigateCancelEventArgs) Handles WebBrowser.CancelNavigate
@@ -60,14 +60,14 @@ Public Class WebBrowserHost
     Public Event Navigating As NavigatingHandler
     Public Event NavigateCancel As NavigateCancelHandler
 
-    Private Sub WebOCHostCtrl_DockChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.DockChanged
+    Private Sub WebBrowserHost_DockChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.DockChanged
         ' Any Dock change on the host forces the browser back to filling it, whatever dock style
         ' was set.
         Me.WebBrowser.Dock = DockStyle.Fill
         Me.WebBrowser.Location = New Point(0, 0)
     End Sub
 
-    Private Sub WebOCHostCtrl_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.SizeChanged
+    Private Sub WebBrowserHost_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.SizeChanged
         ' The size is assigned only when it differs, which avoids an extra resize on the browser.
         If Not Me.Size.Equals(Me.WebBrowser.Size) Then Me.WebBrowser.Size = Me.Size
     End Sub

@@ -47,8 +47,8 @@ Public Class DialogTests
     ''' <summary>Opens the library with the given password, as the dialog does.</summary>
     Private Shared Sub OpenWith(ByVal library As String, ByVal password As String)
         Dim page As New ChildPage With {.DatabasePath = library}
-        AppSettings.ExtraSetting = "check"
-        AppSettings.LookupTable("check") = ";Jet OLEDB:Database Password=" & password
+        AppSettings.CurrentDatabaseName = "check"
+        AppSettings.DatabasePasswords("check") = ";Jet OLEDB:Database Password=" & password
         page.OpenConnection()
         page.CloseConnection()
     End Sub

@@ -166,7 +166,7 @@ Public Class LibraryTests
             Sub(form)
                 Assert.Equal(0, form.CodeItemsTree.Nodes(0).Nodes.Count)
                 Assert.Equal(0, MainForm.ActiveInstances.Count)
-                Assert.False(AppSettings.LookupTable.ContainsKey("locked.mdb"))
+                Assert.False(AppSettings.DatabasePasswords.ContainsKey("locked.mdb"))
             End Sub,
             Sub(f) CType(f, PasswordForm).CancelBtn.PerformClick())
     End Sub
